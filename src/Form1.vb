@@ -261,7 +261,7 @@ Public Class Form1
             Dim temp = ListView1.SelectedItems(0).SubItems(0).Text
             Dim i As Integer = temp.LastIndexOf("\")
             Dim location = temp.Substring(i + 1)
-            TextBox3.Text = Application.StartupPath + "\covers\" + ListView1.SelectedItems(0).SubItems(4).Text
+            TextBox3.Text = Application.StartupPath + "/covers/" + ListView1.SelectedItems(0).SubItems(4).Text
             If System.IO.File.Exists(TextBox3.Text) Then
                 Picture1.Image = Image.FromFile(TextBox3.Text)
             Else

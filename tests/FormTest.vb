@@ -51,14 +51,19 @@ Public MustInherit Class FormTest
         Return Main.ListView1.Items.Cast(Of ListViewItem)().Single(Function(i) i.SubItems(2).Text = code)
     End Function
 
-    ''' <summary>Runs answer on the UI thread once a modal dialog is up.</summary>
-    Protected Sub WhenDialogShows(ByVal answer As Action)
+    ''' <summary>
+    ''' Runs open, which shows a modal dialog, and answer once the dialog's message loop runs
+    ''' (a tick while the dialog is still being shown waits for the next one).
+    ''' </summary>
+    Protected Sub AnswerDialog(ByVal open As Action, ByVal answer As Action)
         Dim timer As New Windows.Forms.Timer With {.Interval = 200}
         AddHandler timer.Tick, Sub()
+                                   If Not Application.MessageLoop Then Return
                                    timer.Dispose()
                                    answer()
                                End Sub
         timer.Start()
+        open()
     End Sub
 
     ''' <summary>Raises a control's protected event method, as a user's click would.</summary>
@@ -67,18 +72,22 @@ Public MustInherit Class FormTest
                                    Nothing, {e.GetType()}, Nothing).Invoke(target, {e})
     End Sub
 
-    Protected Sub OnOwnThread(ByVal body As Action)
+    ''' <summary>
+    ''' Starts the program as its Main does, through My.Application, on a thread of its own, runs
+    ''' whileRunning once the main window's message loop runs, and waits for the program to end.
+    ''' </summary>
+    Protected Sub RunProgram(ByVal whileRunning As Action)
         Dim failure As Exception = Nothing
-        Dim t As New Thread(Sub()
-                                Try
-                                    body()
-                                Catch ex As Exception
-                                    failure = ex
-                                End Try
-                            End Sub)
-        t.SetApartmentState(ApartmentState.STA)
-        t.Start()
-        t.Join()
+        Dim program As New Thread(Sub()
+                                      Try
+                                          AnswerDialog(Sub() DScovery.My.MyProject.Application.Run(New String() {}), whileRunning)
+                                      Catch ex As Exception
+                                          failure = ex
+                                      End Try
+                                  End Sub)
+        program.SetApartmentState(ApartmentState.STA)
+        program.Start()
+        Assert.True(program.Join(30000), "the program did not end")
         If failure IsNot Nothing Then Throw New Exception(failure.Message, failure)
     End Sub
 

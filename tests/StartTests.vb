@@ -4,12 +4,15 @@ Public Class StartTests
 
     <Fact>
     Public Sub Start_ShowsTheMainWindowWithEnglishLabels()
-        Main.Show()
-        Assert.Equal({"File", "Help"}, Main.MenuStrip1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
-        Assert.Equal("Removable Drives", Main.GroupBox1.Text)
-        Assert.Equal("Cover Art", Main.GroupBox2.Text)
-        Assert.Equal("Change", Main.Button1.Text)
-        Assert.Equal({"     Name", "Location", "Code"}, Main.ListView1.Columns.Cast(Of ColumnHeader)().Take(3).Select(Function(c) c.Text))
+        RunProgram(Sub()
+                       Assert.True(Main.Visible)
+                       Assert.Equal({"File", "Help"}, Main.MenuStrip1.Items.Cast(Of ToolStripItem)().Select(Function(i) i.Text))
+                       Assert.Equal("Removable Drives", Main.GroupBox1.Text)
+                       Assert.Equal("Cover Art", Main.GroupBox2.Text)
+                       Assert.Equal("Change", Main.Button1.Text)
+                       Assert.Equal({"     Name", "Location", "Code"}, Main.ListView1.Columns.Cast(Of ColumnHeader)().Take(3).Select(Function(c) c.Text))
+                       Main.Close()
+                   End Sub)
     End Sub
 
     <Fact>
@@ -36,11 +39,8 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub FileExit_ClosesTheProgram()
-        OnOwnThread(Sub()
-                        Main.Show()
-                        Main.ExitToolStripMenuItem.PerformClick()
-                        Assert.Equal(0, Application.OpenForms.Count)
-                    End Sub)
+    Public Sub FileExit_EndsTheProgram()
+        RunProgram(Sub() Main.ExitToolStripMenuItem.PerformClick())
+        Assert.Equal(0, Application.OpenForms.Count)
     End Sub
 End Class
