@@ -3,9 +3,9 @@
 # root /e/ as a removable drive, and the web stand-in serves the web folder given (default: web)
 # to the program's downloads through http_proxy. Usage: ./run.sh CARD_FOLDER [WEB_FOLDER]
 set -e
-cd "$(dirname "$0")"
 card=$(realpath "${1:?usage: ./run.sh CARD_FOLDER [WEB_FOLDER]}")
 web=$(realpath -m "${2:-web}")
+cd "$(dirname "$0")"
 . stubs/env.sh
 dotnet build src/DScovery.vbproj -nologo -v q
 dotnet build stubs/WebStub/WebStub.vbproj -nologo -v q

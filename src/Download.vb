@@ -80,9 +80,8 @@ Public Class Download
         gr.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         gr.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
 
-        ' The cover is drawn from row 6 at 129x230, so it is stretched vertically and its lower
-        ' part falls outside the 128x128 bitmap.
-        gr.DrawImage(BM, 0, 6, small.Width + 1, 230)
+        ' The cover is drawn from row 6 at 129x115, filling rows 6 to 120 between the bands.
+        gr.DrawImage(BM, 0, 6, small.Width + 1, 115)
         Picture1.Image = small
         Picture1.Refresh()
 
@@ -91,7 +90,7 @@ Public Class Download
         Dim i As Integer
         Dim br As New Pen(Color.Magenta, 1)
 
-        ' Rows 0-5 and 121-127 are painted magenta over the stretched cover.
+        ' Rows 0-5 and 121-127 are painted magenta.
         For i = 0 To 5
             gfx.DrawLine(br, 0, i, 255, i)
         Next
@@ -203,8 +202,8 @@ Public Class Download
             For i = 0 To 248 - 1
                 move = used_color + (x * i)
                 Console.WriteLine(move)
-                palet(i + 8, 0) = (Math.Round(colorValue(move) / 1024) And &H1F) << 3
-                palet(i + 8, 1) = (Math.Round(colorValue(move) / 32) And &H1F) << 3
+                palet(i + 8, 0) = ((colorValue(move) \ 1024) And &H1F) << 3
+                palet(i + 8, 1) = ((colorValue(move) \ 32) And &H1F) << 3
                 palet(i + 8, 2) = (colorValue(move) And &H1F) << 3
             Next
         Else
@@ -213,8 +212,8 @@ Public Class Download
                 Console.WriteLine(move)
                 Console.WriteLine(used_color)
                 Console.WriteLine(Color_Count)
-                palet(i + 8, 0) = (Math.Round(colorValue(move) / 1024) And &H1F) << 3
-                palet(i + 8, 1) = (Math.Round(colorValue(move) / 32) And &H1F) << 3
+                palet(i + 8, 0) = ((colorValue(move) \ 1024) And &H1F) << 3
+                palet(i + 8, 1) = ((colorValue(move) \ 32) And &H1F) << 3
                 palet(i + 8, 2) = (colorValue(move) And &H1F) << 3
             Next
 

@@ -1130,8 +1130,8 @@ Public Class Form1
             For i As Integer = 0 To 247
                 r_loc = first + r * i
                 Console.WriteLine(r_loc)
-                pal(i + 8, 0) = ((colorValue(r_loc) / 1024) And 31) << 3
-                pal(i + 8, 1) = ((colorValue(r_loc) / 32) And 31) << 3
+                pal(i + 8, 0) = ((colorValue(r_loc) \ 1024) And 31) << 3
+                pal(i + 8, 1) = ((colorValue(r_loc) \ 32) And 31) << 3
                 pal(i + 8, 2) = ((colorValue(r_loc) And 31)) << 3
             Next
         Else
@@ -1140,8 +1140,8 @@ Public Class Form1
                 Console.WriteLine(r_loc)
                 Console.WriteLine(first)
                 Console.WriteLine(total)
-                pal(i + 8, 0) = ((colorValue(r_loc) / 1024) And 31) << 3
-                pal(i + 8, 1) = ((colorValue(r_loc) / 32) And 31) << 3
+                pal(i + 8, 0) = ((colorValue(r_loc) \ 1024) And 31) << 3
+                pal(i + 8, 1) = ((colorValue(r_loc) \ 32) And 31) << 3
                 pal(i + 8, 2) = ((colorValue(r_loc) And 31)) << 3
 
             Next

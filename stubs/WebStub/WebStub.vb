@@ -7,12 +7,12 @@
 Public Module WebStub
 
     Public Sub Main(ByVal args As String())
-        Serve(CInt(args(0)), args(1))
+        Dim listener As New TcpListener(IPAddress.Loopback, CInt(args(0)))
+        listener.Start()
+        Serve(listener, args(1))
     End Sub
 
-    Public Sub Serve(ByVal port As Integer, ByVal folder As String)
-        Dim listener As New TcpListener(IPAddress.Loopback, port)
-        listener.Start()
+    Public Sub Serve(ByVal listener As TcpListener, ByVal folder As String)
         Do
             Using client As TcpClient = listener.AcceptTcpClient()
                 Answer(client.GetStream(), folder)
