@@ -8,7 +8,11 @@ Public Class CoverTests
     Inherits FormTest
 
     Private Shared ReadOnly Orange As Color = Color.FromArgb(255, 165, 0)
-    Private ReadOnly Cover As String = Path.Combine(Path.GetTempPath(), "dscovery-cover-" & Guid.NewGuid().ToString("N") & ".bmp")
+    Private ReadOnly Cover As String = Path.Combine(Startup, "covers", "ABCD.bmp")
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.GetDirectoryName(Cover))
+    End Sub
 
     ''' <summary>A picture orange in its top half and blue in its bottom half.</summary>
     Private Shared Function Picture() As Bitmap
@@ -51,7 +55,6 @@ Public Class CoverTests
         Main.TextBox3.Text = Cover
         Main.convert_bmp()
         CheckCover(Cover)
-        IO.File.Delete(Cover)
     End Sub
 
     <Fact>
@@ -61,6 +64,5 @@ Public Class CoverTests
         download.TextBox1.Text = Cover
         download.convert_bmp()
         CheckCover(Cover)
-        IO.File.Delete(Cover)
     End Sub
 End Class
