@@ -7,7 +7,6 @@ Imports System.Drawing
 Public Class CoverTests
     Inherits FormTest
 
-    Private Shared ReadOnly Orange As Color = Color.FromArgb(255, 165, 0)
     Private ReadOnly Cover As String = Path.Combine(Startup, "covers", "ABCD.bmp")
 
     Public Sub New()
@@ -21,7 +20,6 @@ Public Class CoverTests
             g.Clear(Color.Blue)
             g.FillRectangle(Brushes.Orange, 0, 0, 60, 40)
         End Using
-        result.SetPixel(0, 0, Orange)
         Return result
     End Function
 
@@ -45,7 +43,7 @@ Public Class CoverTests
         For Each y As Integer In {0, 5, 121, 127}
             Assert.Equal(Color.FromArgb(255, 0, 255), PixelOf(bmp, 64, y))
         Next
-        AssertNear(Orange, PixelOf(bmp, 64, 8))
+        AssertNear(Color.Orange, PixelOf(bmp, 64, 8))
         AssertNear(Color.Blue, PixelOf(bmp, 64, 118))
     End Sub
 

@@ -1,6 +1,5 @@
 Imports System.Threading
 
-
 ''' <summary>
 ''' Base of the tests: the program's own default forms, a card made in a temporary folder and
 ''' reached at the root "/t/", and the files the program keeps beside itself
@@ -27,15 +26,14 @@ Public MustInherit Class FormTest
     End Sub
 
     ''' <summary>Writes a ROM whose header holds the 12-byte title and the 4-byte code.</summary>
-    Protected Function WriteNds(ByVal relative As String, ByVal title As Byte(), ByVal code As Byte()) As String
+    Protected Sub WriteNds(ByVal relative As String, ByVal title As Byte(), ByVal code As Byte())
         Dim file As String = Path.Combine(Card, relative)
         Directory.CreateDirectory(Path.GetDirectoryName(file))
         Dim header(511) As Byte
         Array.Copy(title, header, title.Length)
         Array.Copy(code, 0, header, 12, 4)
         IO.File.WriteAllBytes(file, header)
-        Return CardRoot & relative
-    End Function
+    End Sub
 
     Protected Function Ascii(ByVal text As String) As Byte()
         Return System.Text.Encoding.ASCII.GetBytes(text)

@@ -1,4 +1,3 @@
-
 Public Class StartTests
     Inherits FormTest
 

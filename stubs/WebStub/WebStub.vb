@@ -29,8 +29,9 @@ Public Module WebStub
         If path.StartsWith("http://") Then path = path.Substring(path.IndexOf("/", 7))
         path = Uri.UnescapeDataString(path.Split("?"c)(0)).TrimStart("/"c)
         Dim file As String = IO.Path.Combine(folder, path)
-        Dim body As Byte() = If(IO.File.Exists(file), IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not found"))
-        Dim status As String = If(IO.File.Exists(file), "200 OK", "404 Not Found")
+        Dim found As Boolean = IO.File.Exists(file)
+        Dim body As Byte() = If(found, IO.File.ReadAllBytes(file), Encoding.ASCII.GetBytes("Not found"))
+        Dim status As String = If(found, "200 OK", "404 Not Found")
         Dim head As Byte() = Encoding.ASCII.GetBytes("HTTP/1.1 " & status & vbCrLf &
             "Content-Type: application/octet-stream" & vbCrLf &
             "Content-Length: " & body.Length & vbCrLf & "Connection: close" & vbCrLf & vbCrLf)
