@@ -1,5 +1,6 @@
 # Sourced by run.sh and test.sh: builds the native stand-ins in stubs/ (kernel32.c, card.c) and
-# sets the environment in which Mono runs DScovery on Linux, starting Xvfb when no display can be opened.
+# sets the environment in which Mono runs DScovery on Linux, starting Xvfb when no display can be
+# opened.
 stubs=$(cd "$(dirname "${BASH_SOURCE[0]}")" && pwd)
 mkdir -p "$stubs/bin"
 gcc -shared -fPIC -O2 -o "$stubs/bin/libkernel32.so" "$stubs/kernel32.c"
@@ -8,7 +9,8 @@ export MONO_IOMAP=all
 export LD_PRELOAD="$stubs/bin/libkernel32.so"
 export LD_LIBRARY_PATH="$stubs/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}"
 export MONO_ENV_OPTIONS=--profile=dscard
-# The Xvfb started last is kept in bin/display; Xvfb writes its number to -displayfd once it takes connections.
+# The Xvfb started last is kept in bin/display; Xvfb writes its number to -displayfd once it takes
+# connections.
 if [ -z "${DISPLAY:-}" ] || ! xdpyinfo >/dev/null 2>&1; then
     export DISPLAY=$(cat "$stubs/bin/display" 2>/dev/null)
     if ! xdpyinfo >/dev/null 2>&1; then
