@@ -349,7 +349,7 @@ Public Class Download
                 Dim d As Integer = game_name
                 ' Covers are grouped in folders of 500. For example, game 1234 gives n = 1000 and
                 ' the folder "1001-1500/".
-                Dim h As Integer = Math.Floor(d / 500)
+                Dim h As Integer = Math.Floor((d - 1) / 500)
                 Dim n As Integer = h * 500
                 images_dat = n + 1 & "-" & n + 500 & "/"
                 Fields(0) = BaseUri & images_dat & game_name & "a.png"
@@ -385,8 +385,13 @@ Public Class Download
                                 ListBox1.Items.Add("Downloading " & covitm.SubItems(1).Text)
                                 ListBox1.Refresh()
                                 ' This fills Picture1, which convert_bmp then reads as its source.
-                                LoadImageFromUrl(covitm.SubItems(0).Text, Picture1)
-                                convert_bmp()
+                                Try
+                                    LoadImageFromUrl(covitm.SubItems(0).Text, Picture1)
+                                    convert_bmp()
+                                Catch ex As WebException
+                                    If ex.Response IsNot Nothing Then ex.Response.Close()
+                                    Console.WriteLine("Error accessing " & covitm.SubItems(0).Text & " - " & ex.Message)
+                                End Try
                                 Picture1.Refresh()
                             End If
                         Next
@@ -401,7 +406,9 @@ Public Class Download
     Sub LoadImageFromUrl(ByRef url As String, ByVal pb As PictureBox)
         Dim request As HttpWebRequest = HttpWebRequest.Create(url)
         Dim response As HttpWebResponse = request.GetResponse
-        Dim img As Image = Image.FromStream(response.GetResponseStream)
+        Dim data As New MemoryStream
+        response.GetResponseStream.CopyTo(data)
+        Dim img As Image = Image.FromStream(data)
         response.Close()
         pb.Image = img
     End Sub

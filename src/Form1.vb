@@ -41,7 +41,7 @@ Public Class Form1
 
 
         Public Function GetBoolean(ByVal Section As String, ByVal Key As String, ByVal [Default] As Boolean) As Boolean
-            Return (GetPrivateProfileInt(Section, Key, CInt([Default]), strFilename) = 1)
+            Return (GetPrivateProfileInt(Section, Key, CInt([Default]), strFilename) <> 0)
         End Function
 
 
@@ -263,16 +263,16 @@ Public Class Form1
             Dim location = temp.Substring(i + 1)
             TextBox3.Text = Application.StartupPath + "/covers/" + ListView1.SelectedItems(0).SubItems(4).Text
             If System.IO.File.Exists(TextBox3.Text) Then
-                Picture1.Image = Image.FromFile(TextBox3.Text)
+                Picture1.Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(TextBox3.Text)))
             Else
                 If System.IO.File.Exists(Application.StartupPath + "\covers\" + location + ".bmp") Then
                     Rename(Application.StartupPath + "\covers\" + location + ".bmp", TextBox3.Text)
-                    Picture1.Image = Image.FromFile(TextBox3.Text)
+                    Picture1.Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(TextBox3.Text)))
                     Picture1.Image = PictureBox1.Image
                 End If
             End If
             If System.IO.File.Exists(TextBox3.Text) Then
-                Picture1.Image = Image.FromFile(TextBox3.Text)
+                Picture1.Image = Image.FromStream(New IO.MemoryStream(IO.File.ReadAllBytes(TextBox3.Text)))
             Else
                 Picture1.Image = PictureBox1.Image
             End If
@@ -1315,7 +1315,7 @@ Public Class Form1
                 Dim i, j As Integer
                 Dim value As Integer
                 value = CInt(filepath)
-                i = Math.Floor(value / 500)
+                i = Math.Floor((value - 1) / 500)
                 j = i * 500
                 Dim folder As String = j + 1 & "-" & j + 500 & "/"
                 FileData(0) = hostname + folder + filepath + "a.png"
@@ -1346,8 +1346,13 @@ Public Class Form1
                                 Download.ListBox1.Items.Clear()
                                 Download.ListBox1.Items.Add("Downloading " + item2.SubItems(1).Text)
                                 Download.ListBox1.Refresh()
-                                LoadImageFromUrl(item2.SubItems(0).Text, Download.Picture1)
-                                Call convert_bmp()
+                                Try
+                                    LoadImageFromUrl(item2.SubItems(0).Text, Download.Picture1)
+                                    Call Download.convert_bmp()
+                                Catch ex As Net.WebException
+                                    If ex.Response IsNot Nothing Then ex.Response.Close()
+                                    Console.WriteLine("Error accessing " & item2.SubItems(0).Text & " - " & ex.Message)
+                                End Try
                                 Download.Picture1.Refresh()
 
                             End If
@@ -1367,7 +1372,9 @@ Public Class Form1
 
         hwr = Net.HttpWebRequest.Create(url)
         hresp = hwr.GetResponse
-        img = Image.FromStream(hresp.GetResponseStream)
+        Dim data As New IO.MemoryStream
+        hresp.GetResponseStream.CopyTo(data)
+        img = Image.FromStream(data)
         hresp.Close()
         pb.Image = img
     End Sub
@@ -1406,10 +1413,12 @@ Public Class Form1
         Catch hlex As System.Net.HttpListenerException
 
             Console.WriteLine("Error accessing " & url & " - " & hlex.Message)
+            Exit Sub
 
         Catch ex As Exception
 
             Console.WriteLine("Error accessing " & url & " - " & ex.Message)
+            Exit Sub
 
         End Try
 
@@ -1425,7 +1434,9 @@ Public Class Form1
         Dim theEntry As ZipEntry = z.GetNextEntry()
         IO.Directory.CreateDirectory(ExtractDir)
         While Not theEntry Is Nothing
-            If theEntry.IsDirectory Then
+            If Not IO.Path.GetFullPath(ExtractDir & "\" & theEntry.Name).StartsWith(IO.Path.GetFullPath(ExtractDir & "\")) Then
+                ' An entry whose name leads out of ExtractDir is not written.
+            ElseIf theEntry.IsDirectory Then
                 IO.Directory.CreateDirectory(ExtractDir & "\" & theEntry.Name)
 
             Else
@@ -1433,7 +1444,7 @@ Public Class Form1
                     IO.Directory.CreateDirectory(ExtractDir & "\" & IO.Path.GetDirectoryName(theEntry.Name))
                 End If
 
-                file = New IO.FileStream(ExtractDir & "\" & theEntry.Name, IO.FileMode.OpenOrCreate, IO.FileAccess.Write)
+                file = New IO.FileStream(ExtractDir & "\" & theEntry.Name, IO.FileMode.Create, IO.FileAccess.Write)
 
 
                 Dim b(4096) As Byte

@@ -44,8 +44,8 @@ Class ListViewComparer
             ' Both cells must be numeric, or it falls through to the date and text checks. By
             ' value, "10" sorts after "9".
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Dim double_x As Double = Val(string_x)
-                Dim double_y As Double = Val(string_y)
+                Dim double_x As Double = CDbl(string_x)
+                Dim double_y As Double = CDbl(string_y)
                 Return double_x.CompareTo(double_y)
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 ' IsDate passed for both, so Parse has valid input.
@@ -58,8 +58,8 @@ Class ListViewComparer
         Else
             ' Descending swaps the operands instead of negating the result.
             If IsNumeric(string_x) And IsNumeric(string_y) Then
-                Dim double_x As Double = Val(string_x)
-                Dim double_y As Double = Val(string_y)
+                Dim double_x As Double = CDbl(string_x)
+                Dim double_y As Double = CDbl(string_y)
                 Return double_y.CompareTo(double_x)
             ElseIf IsDate(string_x) And IsDate(string_y) Then
                 Dim date_x As DateTime = DateTime.Parse(string_x)

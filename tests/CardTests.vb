@@ -88,6 +88,7 @@ Public Class CardTests
         Assert.True(up.Compare(Item("x", "2020-03-01"), Item("x", "2019-12-31")) > 0)
         Assert.True(up.Compare(Item("x", "b"), Item("x", "a")) > 0)
         Assert.True(up.Compare(Item("x", "10"), Item("x", "9a")) < 0)
+        Assert.True(up.Compare(Item("x", 9000.ToString("N0")), Item("x", "10")) > 0)
         Assert.True(down.Compare(Item("x", "9"), Item("x", "10")) > 0)
         Assert.True(down.Compare(Item("x", "2020-03-01"), Item("x", "2019-12-31")) < 0)
         Assert.True(down.Compare(Item("x", "b"), Item("x", "a")) < 0)

@@ -71,9 +71,12 @@ Public Class WebTests
     End Sub
 
     <Fact>
-    Public Sub UpdateWebList_UnpacksTheDownloadedList()
-        WriteZip(Path.Combine(Web, "offline", "datas", "ADVANsCEne_NDScrc.zip"), "ADVANsCEne_NDScrc.xml", "<dat>list</dat>")
+    Public Sub UpdateWebList_UnpacksTheDownloadedList_AndKeepsTheOldOneWhenNoneCanBeHad()
+        WriteGameList()
         Main.Show()
+        Main.UpdateWebListToolStripMenuItem.PerformClick()
+        Assert.Equal("<dat><games></games></dat>", IO.File.ReadAllText(Path.Combine(Startup, "ADVANsCEne_NDScrc.xml")))
+        WriteZip(Path.Combine(Web, "offline", "datas", "ADVANsCEne_NDScrc.zip"), "ADVANsCEne_NDScrc.xml", "<dat>list</dat>")
         Main.UpdateWebListToolStripMenuItem.PerformClick()
         Assert.Equal("<dat>list</dat>", IO.File.ReadAllText(Path.Combine(Startup, "ADVANsCEne_NDScrc.xml")))
         Assert.False(IO.File.Exists(Path.Combine(Startup, "ADVANsCEne_NDScrc.zip")))
@@ -82,8 +85,9 @@ Public Class WebTests
     <Fact>
     Public Sub ExtractArchive_WritesFilesAndFolders()
         Dim zip As String = Path.Combine(Card, "a.zip")
-        WriteZip(zip, "top.txt", "top", "empty/", "", "dir/sub/inner.txt", "inner")
+        WriteZip(zip, "top.txt", "top", "empty/", "", "../outside.txt", "", "dir/sub/inner.txt", "inner")
         Main.ExtractArchive(zip, Path.Combine(Card, "out"))
+        Assert.False(IO.File.Exists(Path.Combine(Card, "outside.txt")))
         Assert.Equal("top", IO.File.ReadAllText(Path.Combine(Card, "out", "top.txt")))
         Assert.Equal("inner", IO.File.ReadAllText(Path.Combine(Card, "out", "dir", "sub", "inner.txt")))
         Assert.True(Directory.Exists(Path.Combine(Card, "out", "empty")))
@@ -93,7 +97,7 @@ Public Class WebTests
     Public Sub DownloadCovers_FetchesTheMissingCoversOfListedGames()
         WriteNds("zelda.nds", Ascii("ZELDA"), Ascii("AZEE"))
         WriteNds("other.nds", Ascii("OTHER"), Ascii("BMIS"))
-        WriteGameList(Game(1234, "AZEE"))
+        WriteGameList(Game(99, "BMIS"), Game(1234, "AZEE"))
         ServeCover("1001-1500", 1234, Color.Blue)
         OpenCard()
 
@@ -112,8 +116,8 @@ Public Class WebTests
         WriteNds("a.nds", Ascii("A"), Ascii("AAAA"))
         WriteNds("b.nds", Ascii("B"), Ascii("BBBB"))
         WriteNds("c.nds", Ascii("C"), Ascii("C#CC"))
-        WriteGameList(Game(499, "AAAA"), Game(501, "BBBB"), Game(7, "C#CC"))
-        ServeCover("1-500", 499, Color.Red)
+        WriteGameList(Game(500, "AAAA"), Game(501, "BBBB"), Game(7, "C#CC"))
+        ServeCover("1-500", 500, Color.Red)
         ServeCover("501-1000", 501, Color.Red)
         ServeCover("1-500", 7, Color.Red)
         Directory.CreateDirectory(Covers)
@@ -126,6 +130,18 @@ Public Class WebTests
         Assert.False(IO.File.Exists(Path.Combine(Covers, "C#CC.bmp")))
         Assert.Equal("http://www.retrocovers.com/offline/imgs/ADVANsCEne_NDS/501-1000/501a.png",
                      DScovery.My.MyProject.Forms.Download.ListView1.Items(1).Text)
+    End Sub
+
+    <Fact>
+    Public Sub Form1DownloadCovers_ConvertsEachDownloadedCoverInTheDownloadWindow()
+        WriteNds("zelda.nds", Ascii("ZELDA"), Ascii("AZEE"))
+        WriteGameList(Game(1, "AZEE"), Game(1234, "AZEE"))
+        ServeCover("1001-1500", 1234, Color.Blue)
+        OpenCard()
+
+        Main.Download_Covers()
+        Assert.Equal(17462, New FileInfo(Path.Combine(Covers, "AZEE.bmp")).Length)
+        Assert.Equal(128, DScovery.My.MyProject.Forms.Download.Picture1.Image.Width)
     End Sub
 
     <Fact>
