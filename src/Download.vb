@@ -10,20 +10,20 @@ Public Class Download
 
     Private Sub QuickSort(ByVal First As Long, ByVal Last As Long)
         Dim Low, High As Long
-        Dim Mid As String
+        Dim Pivot As String
         Dim temp As Long
 
         Low = First
         High = Last
-        Mid = colorList(((First + Last) \ 2))  'Comparison item
+        Pivot = colorList(((First + Last) \ 2))  'Comparison item
 
         Do
 
-            Do While colorList(Low) < CDbl(Mid)
+            Do While colorList(Low) < CDbl(Pivot)
                 Low = Low + 1
             Loop
 
-            Do While colorList(High) > CDbl(Mid)
+            Do While colorList(High) > CDbl(Pivot)
                 High = High - 1
             Loop
 
@@ -60,7 +60,7 @@ Public Class Download
 
 
     Public Function convert_bmp()
-        Dim ReturnValue As Integer
+        Dim dist As Integer
         Dim tmp_color As Integer
         Dim err_r As Integer
         Dim err_g As Integer
@@ -88,14 +88,14 @@ Public Class Download
         Dim img As Bitmap = Picture1.Image
         Dim gfx As Graphics = Graphics.FromImage(img)
         Dim i As Integer
-        Dim br As New Pen(Color.Magenta, 1)
+        Dim magentaPen As New Pen(Color.Magenta, 1)
 
         ' Rows 0-5 and 121-127 are painted magenta.
         For i = 0 To 5
-            gfx.DrawLine(br, 0, i, 255, i)
+            gfx.DrawLine(magentaPen, 0, i, 255, i)
         Next
         For i = 121 To 127
-            gfx.DrawLine(br, 0, i, 255, i)
+            gfx.DrawLine(magentaPen, 0, i, 255, i)
         Next
 
         Picture1.Image = img
@@ -231,14 +231,14 @@ Public Class Download
             For y = 0 To 127
                 ' Start above the largest possible squared distance, 3*255*255 = 195075, so the
                 ' first palette entry is always taken as the first candidate.
-                ReturnValue = 255 * 255 * 3 + 1
+                dist = 255 * 255 * 3 + 1
                 For i = 0 To 255
                     err_r = bitmap_a(x, y, 0) - palet(i, 0)
                     err_g = bitmap_a(x, y, 1) - palet(i, 1)
                     err_b = bitmap_a(x, y, 2) - palet(i, 2)
                     err = err_r * err_r + err_g * err_g + err_b * err_b
-                    If (err < ReturnValue) Then
-                        ReturnValue = err
+                    If (err < dist) Then
+                        dist = err
                         tmp_color = i
                     End If
 
@@ -313,11 +313,11 @@ Public Class Download
     Public Sub Download_Covers()
         Dim xmldoc As New Xml.XmlDocument
         Dim BaseUri As String
-        Dim images_dat As String
+        Dim folder As String
         Dim download_url As String
         Dim file_name As String
-        Dim game_name As String
-        Dim scrc As String
+        Dim image_number As String
+        Dim romcode As String
         Dim xmlnode As XmlNode
         Dim nodelist As XmlNodeList
         Dim Fields(4) As String
@@ -342,18 +342,18 @@ Public Class Download
             nodelist = xmldoc.SelectNodes("dat/games/game")
 
             For Each xmlnode In nodelist
-                game_name = xmlnode.ChildNodes.Item(0).InnerText
+                image_number = xmlnode.ChildNodes.Item(0).InnerText
                 ' This takes the four characters from position 5 of the 18th child; the child
                 ' order of each game element is relied on.
-                scrc = Mid(xmlnode.ChildNodes.Item(17).InnerText, 5, 4)
-                Dim d As Integer = game_name
+                romcode = Mid(xmlnode.ChildNodes.Item(17).InnerText, 5, 4)
+                Dim d As Integer = image_number
                 ' Covers are grouped in folders of 500. For example, game 1234 gives n = 1000 and
                 ' the folder "1001-1500/".
                 Dim h As Integer = Math.Floor((d - 1) / 500)
                 Dim n As Integer = h * 500
-                images_dat = n + 1 & "-" & n + 500 & "/"
-                Fields(0) = BaseUri & images_dat & game_name & "a.png"
-                Fields(1) = scrc
+                folder = n + 1 & "-" & n + 500 & "/"
+                Fields(0) = BaseUri & folder & image_number & "a.png"
+                Fields(1) = romcode
                 lvi = New ListViewItem(Fields)
                 ListView1.Items.Add(lvi)
             Next
@@ -363,8 +363,8 @@ Public Class Download
             Console.Write(E.ToString)
         End Try
 
-        If form1.ListView1.Items.Count > 0 Then
-            For Each itm As ListViewItem In form1.ListView1.Items
+        If Form1.ListView1.Items.Count > 0 Then
+            For Each itm As ListViewItem In Form1.ListView1.Items
                 ' Only rows whose sixth column reads "False" are processed, and codes with "#" in
                 ' their first four characters are skipped.
                 If itm.SubItems(5).Text = "False" Then
@@ -422,6 +422,6 @@ Public Class Download
         RichTextBox1.Refresh()
         Download_Covers()
         Me.Hide()
-        form1.list_files()
+        Form1.list_files()
     End Sub
 End Class

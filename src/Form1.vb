@@ -157,7 +157,7 @@ Public Class Form1
     Dim bitmapp(127, 127, 2) As Byte
     Dim showabout As Boolean = False
 
-    Private Sub lvwBooks_ColumnClick(ByVal sender As Object, _
+    Private Sub ListView1_ColumnClick(ByVal sender As Object, _
     ByVal e As ColumnClickEventArgs) Handles ListView1.ColumnClick
         ' Get the new sorting column.
         Dim new_sorting_column As ColumnHeader = _
@@ -201,7 +201,7 @@ Public Class Form1
 
         ' Sort.
         ListView1.Sort()
-    End Sub 'lvwBooks_ColumnClick
+    End Sub 'ListView1_ColumnClick
     Private m_SortingColumn As ColumnHeader
     Public Function MD5CalcFile(ByVal filepath As String) As String
 
@@ -632,18 +632,18 @@ Public Class Form1
             Dim r_loc As Integer
             Dim bmp_out As Drawing.Bitmap = CType(Picture1.Image, Drawing.Bitmap) 'store new cropped image in bmp_out
             Dim bmp_graphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp_out)
-            Dim threeDPen As New Pen(Color.Magenta, 1)
+            Dim magentaPen As New Pen(Color.Magenta, 1)
             For i As Integer = 0 To 5
-                bmp_graphics.DrawLine(threeDPen, 0, i, 255, i)
+                bmp_graphics.DrawLine(magentaPen, 0, i, 255, i)
             Next
             For i As Integer = 121 To 127
-                bmp_graphics.DrawLine(threeDPen, 0, i, 255, i)
+                bmp_graphics.DrawLine(magentaPen, 0, i, 255, i)
             Next
 
             Dim r, g, b As Byte
             Dim index As Integer
             Dim dist As Integer
-            Dim i_dif, j_dif, k_dif As Integer
+            Dim r_dif, g_dif, b_dif As Integer
             Dim pal(256, 2)
             Dim reversePal(256, 2) As Byte
             ' Quantise in 5 bits - more than enough for a nds and makes things easier
@@ -738,10 +738,10 @@ Public Class Form1
                     dist = 195076
 
                     For k As Integer = 0 To 255
-                        i_dif = bitmapp(i, j, 0) - pal(k, 0)
-                        j_dif = bitmapp(i, j, 1) - pal(k, 1)
-                        k_dif = bitmapp(i, j, 2) - pal(k, 2)
-                        temp_diff = i_dif * i_dif + j_dif * j_dif + k_dif * k_dif
+                        r_dif = bitmapp(i, j, 0) - pal(k, 0)
+                        g_dif = bitmapp(i, j, 1) - pal(k, 1)
+                        b_dif = bitmapp(i, j, 2) - pal(k, 2)
+                        temp_diff = r_dif * r_dif + g_dif * g_dif + b_dif * b_dif
 
                         If temp_diff < dist Then
                             dist = temp_diff
@@ -887,15 +887,15 @@ Public Class Form1
     Private Function FindNearestColour(ByVal red As Byte, ByVal green As Byte, ByVal blue As Byte)
         Dim index As Integer
         Dim dist As Int32 = 195076
-        Dim i_dif, j_dif, k_dif As Integer
+        Dim r_dif, g_dif, b_dif As Integer
         Dim temp_diff As Integer
 
 
         For k As Integer = 0 To 215
-            i_dif = red - pal(k, 0)
-            j_dif = green - pal(k, 1)
-            k_dif = blue - pal(k, 2)
-            temp_diff = i_dif * i_dif + j_dif * j_dif + k_dif * k_dif
+            r_dif = red - pal(k, 0)
+            g_dif = green - pal(k, 1)
+            b_dif = blue - pal(k, 2)
+            temp_diff = r_dif * r_dif + g_dif * g_dif + b_dif * b_dif
 
             If temp_diff < dist Then
                 dist = temp_diff
@@ -1016,12 +1016,12 @@ Public Class Form1
     Function convert_bmp()
 
         Dim c As Drawing.Bitmap = New Drawing.Bitmap(Picture1.Image) 'store image in c
-        Dim e As Drawing.Bitmap = New Drawing.Bitmap(128, 128)
-        Dim graphCrop As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(e)
+        Dim cropped As Drawing.Bitmap = New Drawing.Bitmap(128, 128)
+        Dim graphCrop As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(cropped)
         graphCrop.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
         graphCrop.InterpolationMode = Drawing2D.InterpolationMode.HighQualityBilinear
-        graphCrop.DrawImage(c, 0, 6, e.Width + 1, 115)
-        Picture1.Image = e
+        graphCrop.DrawImage(c, 0, 6, cropped.Width + 1, 115)
+        Picture1.Image = cropped
         Picture1.Refresh()
 
         Dim temp_diff As Integer
@@ -1029,12 +1029,12 @@ Public Class Form1
         Dim r_loc As Integer
         Dim bmp_out As Drawing.Bitmap = CType(Picture1.Image, Drawing.Bitmap) 'store new cropped image in bmp_out
         Dim bmp_graphics As System.Drawing.Graphics = System.Drawing.Graphics.FromImage(bmp_out)
-        Dim threeDPen As New Pen(Color.Magenta, 1)
+        Dim magentaPen As New Pen(Color.Magenta, 1)
         For i As Integer = 0 To 5
-            bmp_graphics.DrawLine(threeDPen, 0, i, 255, i)
+            bmp_graphics.DrawLine(magentaPen, 0, i, 255, i)
         Next
         For i As Integer = 121 To 127
-            bmp_graphics.DrawLine(threeDPen, 0, i, 255, i)
+            bmp_graphics.DrawLine(magentaPen, 0, i, 255, i)
         Next
 
         Picture1.Image = bmp_out
@@ -1153,13 +1153,13 @@ Public Class Form1
         For i As Byte = 0 To &H7F
             For j As Byte = 0 To &H7F
                 Dim dist As Integer = 195076
-                Dim i_dif, j_dif, k_dif As Integer
+                Dim r_dif, g_dif, b_dif As Integer
 
                 For k As Integer = 0 To 255
-                    i_dif = fs_err(i, j, 0) - pal(k, 0)
-                    j_dif = fs_err(i, j, 1) - pal(k, 1)
-                    k_dif = fs_err(i, j, 2) - pal(k, 2)
-                    temp_diff = i_dif * i_dif + j_dif * j_dif + k_dif * k_dif
+                    r_dif = fs_err(i, j, 0) - pal(k, 0)
+                    g_dif = fs_err(i, j, 1) - pal(k, 1)
+                    b_dif = fs_err(i, j, 2) - pal(k, 2)
+                    temp_diff = r_dif * r_dif + g_dif * g_dif + b_dif * b_dif
 
                     If temp_diff < dist Then
                         dist = temp_diff
@@ -1292,35 +1292,35 @@ Public Class Form1
         Download.ListView1.Columns(0).Width = 200
         Download.ListView1.Columns(1).Width = 200
         Download.ListView1.Columns(2).Width = 200
-        Call test_thingy()
+        Call download_missing_covers()
         Download.Hide()
         Return (1)
     End Function
-    Function test_thingy()
+    Function download_missing_covers()
         Download.Refresh()
         Try
             Dim FileData(4) As String
             Dim doc As New Xml.XmlDocument
             Dim XmlNode As Xml.XmlNode
             Dim XmlNodeList As Xml.XmlNodeList
-            Dim hostname As String
+            Dim BaseUri As String
             doc.Load(Application.StartupPath & "/ADVANsCEne_NDScrc.xml")
-            hostname = "http://www.retrocovers.com/offline/imgs/ADVANsCEne_NDS/"
+            BaseUri = "http://www.retrocovers.com/offline/imgs/ADVANsCEne_NDS/"
 
             XmlNodeList = doc.SelectNodes("dat/games/game")
 
             For Each XmlNode In XmlNodeList
-                Dim filepath As String = XmlNode.ChildNodes.Item(0).InnerText
-                Dim title As String = Mid(XmlNode.ChildNodes.Item(17).InnerText, 5, 4)
+                Dim image_number As String = XmlNode.ChildNodes.Item(0).InnerText
+                Dim romcode As String = Mid(XmlNode.ChildNodes.Item(17).InnerText, 5, 4)
                 Dim i, j As Integer
                 Dim value As Integer
-                value = CInt(filepath)
+                value = CInt(image_number)
                 i = Math.Floor((value - 1) / 500)
                 j = i * 500
                 Dim folder As String = j + 1 & "-" & j + 500 & "/"
-                FileData(0) = hostname + folder + filepath + "a.png"
+                FileData(0) = BaseUri + folder + image_number + "a.png"
 
-                FileData(1) = title
+                FileData(1) = romcode
                 Dim lvi As New ListViewItem(FileData)
                 Download.ListView1.Items.Add(lvi)
             Next

@@ -1,6 +1,6 @@
 Imports System.Drawing
 
-''' <summary>The jobs on a card, and the rules of list_files and ListViewComparer they rest on.</summary>
+''' <summary>What the program does with a card, and the list_files and ListViewComparer code behind it.</summary>
 Public Class CardTests
     Inherits FormTest
 

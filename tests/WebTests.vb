@@ -24,7 +24,7 @@ Public Class WebFolder
     End Sub
 End Class
 
-''' <summary>File > Update Web List and File > Download Covers, and the rules they rest on.</summary>
+''' <summary>File > Update Web List and File > Download Covers, and the code behind them.</summary>
 Public Class WebTests
     Inherits FormTest
     Implements IClassFixture(Of WebFolder)
