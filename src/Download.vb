@@ -10,7 +10,7 @@ Public Class Download
 
     Private Sub QuickSort(ByVal First As Long, ByVal Last As Long)
         Dim Low, High As Long
-        Dim Pivot As String
+        Dim Pivot As Long
         Dim temp As Long
 
         Low = First
@@ -19,11 +19,11 @@ Public Class Download
 
         Do
 
-            Do While colorList(Low) < CDbl(Pivot)
+            Do While colorList(Low) < Pivot
                 Low = Low + 1
             Loop
 
-            Do While colorList(High) > CDbl(Pivot)
+            Do While colorList(High) > Pivot
                 High = High - 1
             Loop
 
@@ -143,7 +143,6 @@ Public Class Download
         Dim move = 0
         Dim used_color = -1
         Dim err_val As Integer
-        Dim bit_pos As Integer
         For i = 0 To 32768
             If colorList(i) > 0 Then
                 Color_Count = Color_Count + 1
@@ -244,27 +243,25 @@ Public Class Download
 
                 Next
                 code = tmp_color
-                bit_pos = 0
                 ' The weights 7/16, 3/16, 5/16 and 1/16 are the Floyd-Steinberg spread. Only
                 ' positive error is passed on, so plus_truncate only needs an upper cap.
                 For i = 0 To 2
-                    err_val = bitmap_a(x, y, bit_pos) - palet(code, bit_pos)
+                    err_val = bitmap_a(x, y, i) - palet(code, i)
                     If err_val > 0 Then
-                        err_val = bitmap_a(x, y, bit_pos) - palet(code, bit_pos)
+                        err_val = bitmap_a(x, y, i) - palet(code, i)
                         If x + 1 < 127 Then
-                            bitmap_a(x + 1, y, bit_pos) = plus_truncate(bitmap_a(x + 1, y, bit_pos), err_val * 7 / 16)
+                            bitmap_a(x + 1, y, i) = plus_truncate(bitmap_a(x + 1, y, i), err_val * 7 / 16)
                         End If
                         If y + 1 < 115 Then
                             If x - 1 > 0 Then
-                                bitmap_a(x - 1, y + 1, bit_pos) = plus_truncate(bitmap_a(x - 1, y + 1, bit_pos), err_val * 3 / 16)
+                                bitmap_a(x - 1, y + 1, i) = plus_truncate(bitmap_a(x - 1, y + 1, i), err_val * 3 / 16)
                             End If
-                            bitmap_a(x, y + 1, bit_pos) = plus_truncate(bitmap_a(x, y + 1, bit_pos), err_val * 5 / 16)
+                            bitmap_a(x, y + 1, i) = plus_truncate(bitmap_a(x, y + 1, i), err_val * 5 / 16)
                             If x + 1 < 127 Then
-                                bitmap_a(x + 1, y + 1, bit_pos) = plus_truncate(bitmap_a(x + 1, y + 1, bit_pos), err_val / 16)
+                                bitmap_a(x + 1, y + 1, i) = plus_truncate(bitmap_a(x + 1, y + 1, i), err_val / 16)
                             End If
                         End If
                     End If
-                    bit_pos = bit_pos + 1
                 Next i
                 img.SetPixel(x, y, Color.FromArgb(palet(code, 0), palet(code, 1), palet(code, 2)))
                 ' Indices are stored row-major. For example, pixel (3,2) goes to 3+128*2 = 259.
@@ -282,12 +279,11 @@ Public Class Download
         Dim data As Byte() = _
     {66, 77, 54, 68, 0, 0, 0, 0, 0, 0, 54, 4, 0, 0, 40, 0, 0, 0, 128, 0, 0, 0, 128, 0, 0, 0, 1, 0, 8, 0, 0, 0, 0, 0, 0, 64, 0, 0, 67, 11, 0, 0, 67, 11, 0, 0, 0, 1, 0, 0, 0, 1, 0, 0}
         '66 77 54 68 0 0 0 0 0 0 54 4 0 0 40 0 0 0 128 0 0 0 128 0 0 0 1 0 8 0 0 0 0 0 0 64 0 0 67 11 0 0 67 11 0 0 0 1 0 0 0 1 0 0
-        Dim raw() As Byte = data
         ' TextBox1 must already hold the output path, which Download_Covers sets before each call.
         Dim out As FileStream = New FileStream(TextBox1.Text, FileMode.Create)
         Dim writer As BinaryWriter = New BinaryWriter(out)
         For i = 0 To 53
-            writer.Write(raw(i))
+            writer.Write(data(i))
         Next
         ' Each palette entry is written blue, green, red first, as BMP palettes expect.
         For i = 0 To 255
@@ -314,8 +310,6 @@ Public Class Download
         Dim xmldoc As New Xml.XmlDocument
         Dim BaseUri As String
         Dim folder As String
-        Dim download_url As String
-        Dim file_name As String
         Dim image_number As String
         Dim romcode As String
         Dim xmlnode As XmlNode

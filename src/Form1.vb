@@ -112,8 +112,7 @@ Public Class Form1
                     Dim remoteDrives As DriveInfo() = DriveInfo.GetDrives()
                     For Each driveOnMachine As DriveInfo In remoteDrives
                         If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable Then
-                            Dim i As Int32 = ListBox2.Items.Add(driveOnMachine.RootDirectory)
-                            i.ToString()
+                            ListBox2.Items.Add(driveOnMachine.RootDirectory)
                         End If
                     Next
                 End If
@@ -124,8 +123,7 @@ Public Class Form1
                     Dim remoteDrives As DriveInfo() = DriveInfo.GetDrives()
                     For Each driveOnMachine As DriveInfo In remoteDrives
                         If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable Then
-                            Dim i As Int32 = ListBox2.Items.Add(driveOnMachine.RootDirectory)
-                            i.ToString()
+                            ListBox2.Items.Add(driveOnMachine.RootDirectory)
                         End If
                     Next
                 End If
@@ -284,8 +282,7 @@ Public Class Form1
         Dim remoteDrives As DriveInfo() = DriveInfo.GetDrives()
         For Each driveOnMachine As DriveInfo In remoteDrives
             If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable Then
-                Dim i As Int32 = ListBox2.Items.Add(driveOnMachine.RootDirectory)
-                i.ToString()
+                ListBox2.Items.Add(driveOnMachine.RootDirectory)
             End If
         Next
 
@@ -316,11 +313,9 @@ Public Class Form1
         ListView1.Columns(4).Width = 0
         ListView1.Columns(5).Width = 100
         Dim hdrBuf(11), codeBuf(3) As Byte
-        Dim sb As New StringBuilder
         Dim str As String = Space(100) 'make room in the string
-        Dim r As Integer, hdr As String, code As String
+        Dim r As Integer, hdr As String
         Dim chars() As Char = "" & Chr(34) & "`!`¬£$%^&*()_-+=[{]}~@;:,./<>?\|"
-        Dim letters() As Char = "#1234567890ABCDEFGHIJKLMNOPQRSTUVWXYZabcdefghijklmnopqrstuvwxyz"
         Dim alt As String = "false" 'Alternating between true and false.
         Dim count As Integer = 0
 
@@ -587,9 +582,8 @@ Public Class Form1
         ListBox2.Items.Clear()
         Dim remoteDrives As DriveInfo() = DriveInfo.GetDrives()
         For Each driveOnMachine As DriveInfo In remoteDrives
-            If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable = True Then
-                Dim i As Int32 = ListBox2.Items.Add(driveOnMachine.RootDirectory)
-                i.ToString()
+            If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable Then
+                ListBox2.Items.Add(driveOnMachine.RootDirectory)
             End If
         Next
 
@@ -822,14 +816,12 @@ Public Class Form1
             bmpheader(53) = &H0
 
 
-            Dim bmpHeaderArray As Byte() = bmpheader
-
             Dim fs As New System.IO.FileStream(TextBox3.Text, IO.FileMode.Create)
             Dim bw As New IO.BinaryWriter(fs)
             Dim x As Integer
             Dim y As Integer
             For x = 0 To 53
-                bw.Write(bmpHeaderArray(x))
+                bw.Write(bmpheader(x))
             Next
 
             For i As Integer = 0 To 255
@@ -860,7 +852,7 @@ Public Class Form1
         Dim J As Long
         I = First
         J = Last
-        Dim P As String = colorList(((First + Last) \ 2))
+        Dim P As Long = colorList(((First + Last) \ 2))
         Dim T As Long
         Do
             Do While (colorList(I) < P)
@@ -1049,7 +1041,6 @@ Public Class Form1
         Dim r As Byte
         Dim g As Byte
         Dim b As Byte
-        Dim r_diff As Integer
         For i As Integer = 0 To 32768
             colorValue(i) = i
             colorList(i) = 0
@@ -1253,12 +1244,10 @@ Public Class Form1
         bmpheader(53) = &H0
 
 
-        Dim bmpHeaderArray As Byte() = bmpheader
-
         Dim fs As New System.IO.FileStream(TextBox3.Text, IO.FileMode.Create)
         Dim bw As New IO.BinaryWriter(fs)
         For i As Integer = 0 To 53
-            bw.Write(bmpHeaderArray(i))
+            bw.Write(bmpheader(i))
         Next
 
         For i As Integer = 0 To 255
@@ -1428,7 +1417,6 @@ Public Class Form1
     End Sub
 
     Public Sub ExtractArchive(ByVal zipFilename As String, ByVal ExtractDir As String)
-        Dim vResult As Integer = 1
         Dim z As New ZipInputStream(New IO.FileStream(zipFilename, IO.FileMode.Open, IO.FileAccess.Read))
         Dim file As IO.FileStream
         Dim theEntry As ZipEntry = z.GetNextEntry()
@@ -1483,8 +1471,7 @@ Public Class Form1
         Dim remoteDrives As DriveInfo() = DriveInfo.GetDrives()
         For Each driveOnMachine As DriveInfo In remoteDrives
             If driveOnMachine.IsReady = True AndAlso driveOnMachine.DriveType = DriveType.Removable Then
-                Dim i As Int32 = ListBox2.Items.Add(driveOnMachine.RootDirectory)
-                i.ToString()
+                ListBox2.Items.Add(driveOnMachine.RootDirectory)
             End If
         Next
     End Sub
